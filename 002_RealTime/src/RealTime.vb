@@ -297,9 +297,10 @@ Public Class RealTime
                         ' For example, 4 data words need 30 bytes from PosInizio.
                         If ((RTCM_LenDataMes + 2) * 5) > (RTCM_CtMes - PosInizio) Then
                             'Esco e attendo altri bytes
+                            RTCM_CtMes = RTCM_CtMes - PosInizio
                             RTCM_Cnt = RTCM_CtMes
                             ReDim RTCM_bb(RTCM_CtMes - 1)
-                            Array.Copy(RTCM_Bytes, 0, RTCM_bb, 0, RTCM_CtMes)
+                            Array.Copy(RTCM_Bytes, PosInizio, RTCM_bb, 0, RTCM_CtMes)
                             ' Restores the saved state so the same header words decode identically
                             ' when more bytes arrive.
                             RTCM_P30 = RTCM_P30start
@@ -463,6 +464,8 @@ Public Class RealTime
                                 Sum2Prec = RTCM_Bit(39 - i)
                                 SumPrec = SumPrec Or (Sum2Prec << i)
                             Next i
+                            ' X is a signed 38-bit field: shifting it to the top and back extends the sign.
+                            SumPrec = (SumPrec << 26) >> 26
 
                             ' Bytes 9..13 are bits 72..111, and Y is bits 74..111.
                             nPosBytes = nPosBytes + 5
@@ -480,6 +483,7 @@ Public Class RealTime
                                 Sum3Prec = RTCM_Bit(39 - i)
                                 Sum2Prec = Sum2Prec Or (Sum3Prec << i)
                             Next i
+                            Sum2Prec = (Sum2Prec << 26) >> 26
 
                             ' Bytes 14..18 are bits 112..151, and Z is bits 114..151.
                             nPosBytes = nPosBytes + 5
@@ -497,6 +501,7 @@ Public Class RealTime
                                 BitPrec = RTCM_Bit(39 - i)
                                 Sum3Prec = Sum3Prec Or (BitPrec << i)
                             Next i
+                            Sum3Prec = (Sum3Prec << 26) >> 26
 
                             ' Units of 0.0001 m. For example, 12345678901 gives 1234567.8901.
                             RTCM_Gx = SumPrec * 0.0001
