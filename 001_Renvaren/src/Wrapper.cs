@@ -5,7 +5,7 @@ namespace Renvaren
 {
 	namespace Phone.CallHistory
 	{
-		internal class Wrapper: IDisposable
+		public class Wrapper: IDisposable
 		{
 			#region Public native structure types
 

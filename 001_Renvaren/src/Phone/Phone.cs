@@ -254,7 +254,7 @@ namespace Renvaren.Phone
 			return r == 0;
 		}
 
-		[DllImport("phone.dll")]
+		[DllImport("phone.dll", CharSet = CharSet.Unicode)]
 		private static extern int PhoneAddSpeedDial(int dwFlags, ref int piKey, string pszDisplayName, string pszTelNumber);
 
 		/// <summary>
