@@ -11,23 +11,6 @@ namespace Renvaren.CoreDraw
 	/// </summary>
 	internal static class ExtendDraw
 	{
-		[DllImport("coredll.dll", EntryPoint="GetDC", CharSet=CharSet.Unicode)]
-		private static extern IntPtr GetDC(IntPtr hWnd);
-
-		[DllImport("coredll.dll", EntryPoint="ReleaseDC", CharSet=CharSet.Unicode)]
-		private static extern int ReleaseDC(IntPtr hWnd, IntPtr hDC);
-
-		[DllImport("coredll.dll", EntryPoint="SelectObject", CharSet=CharSet.Unicode)]
-		private static extern IntPtr SelectObject(IntPtr hdc, IntPtr hgdiobj);
-
-		[DllImport("coredll.dll", EntryPoint="DeleteDC", CharSet=CharSet.Unicode)]
-		private static extern bool DeleteDC(IntPtr hdc);
-
-		[DllImport("coredll.dll", EntryPoint="BitBlt", CharSet=CharSet.Unicode)]
-		private static extern bool NativeBitBlt(IntPtr hdcDest, int nXDest, int nYDest, int nWidth, int nHeight, IntPtr hdcSrc, int nXSrc, int nYSrc, int dwRop);
-
-		private const int SRCCOPY = 0x00CC0020;
-
 		/// <summary>
 		/// Blends colors[i] over rects[i], by each colour's alpha, in order. Only the part of each
 		/// rectangle inside <paramref name="bounds"/> and the bitmap is changed.
@@ -88,18 +71,18 @@ namespace Renvaren.CoreDraw
 				return;
 			}
 
-			IntPtr hScreenDC = GetDC(IntPtr.Zero);
+			IntPtr hScreenDC = OffScreenGraphics.GetDC(IntPtr.Zero);
 			try
 			{
 				IntPtr hOldObj;
 				IntPtr hImageDC = OffScreenGraphics.CreateImageDC(hScreenDC, bitmap.HBitmap, out hOldObj);
-				NativeBitBlt(hImageDC, 0, 0, rc.Width, rc.Height, hScreenDC, rc.X, rc.Y, SRCCOPY);
-				SelectObject(hImageDC, hOldObj);
-				DeleteDC(hImageDC);
+				OffScreenGraphics.BitBlt(hImageDC, 0, 0, rc.Width, rc.Height, hScreenDC, rc.X, rc.Y, OffScreenGraphics.SRCCOPY);
+				OffScreenGraphics.SelectObject(hImageDC, hOldObj);
+				OffScreenGraphics.DeleteDC(hImageDC);
 			}
 			finally
 			{
-				ReleaseDC(IntPtr.Zero, hScreenDC);
+				OffScreenGraphics.ReleaseDC(IntPtr.Zero, hScreenDC);
 			}
 		}
 
@@ -112,7 +95,7 @@ namespace Renvaren.CoreDraw
 			IntPtr hSrc = src.GetHdc();
 			try
 			{
-				NativeBitBlt(hDst, rc.X, rc.Y, rc.Width, rc.Height, hSrc, x, y, SRCCOPY);
+				OffScreenGraphics.BitBlt(hDst, rc.X, rc.Y, rc.Width, rc.Height, hSrc, x, y, OffScreenGraphics.SRCCOPY);
 			}
 			finally
 			{

@@ -16,24 +16,24 @@ namespace Renvaren.CoreDraw
 		private static extern IntPtr CreateCompatibleDC(IntPtr hdc);
 		
 		[DllImport("coredll.dll", EntryPoint="DeleteDC", CharSet=CharSet.Unicode)]
-		private static extern bool DeleteDC(IntPtr hdc);	
+		internal static extern bool DeleteDC(IntPtr hdc);	
 	
 		[DllImport("coredll.dll", EntryPoint="GetDC", CharSet=CharSet.Unicode)]
-		private static extern IntPtr GetDC(IntPtr hWnd);
+		internal static extern IntPtr GetDC(IntPtr hWnd);
 		
 		[DllImport("coredll.dll", EntryPoint="ReleaseDC", CharSet=CharSet.Unicode)]
-		private static extern int ReleaseDC(IntPtr hWnd, IntPtr hDC);
+		internal static extern int ReleaseDC(IntPtr hWnd, IntPtr hDC);
 		
 		[DllImport("coredll.dll", EntryPoint="SelectObject", CharSet=CharSet.Unicode)]
-		private static extern IntPtr SelectObject(IntPtr hdc, IntPtr hgdiobj);	
+		internal static extern IntPtr SelectObject(IntPtr hdc, IntPtr hgdiobj);	
 	
 		[DllImport("coredll.dll", EntryPoint="BitBlt", CharSet=CharSet.Unicode)]
-		private static extern bool BitBlt(IntPtr hdcDest, int nXDest, int nYDest, int nWidth, int nHeight, IntPtr hdcSrc, int nXSrc, int nYSrc, int dwRop);
+		internal static extern bool BitBlt(IntPtr hdcDest, int nXDest, int nYDest, int nWidth, int nHeight, IntPtr hdcSrc, int nXSrc, int nYSrc, int dwRop);
 		
 		[DllImport("coredll.dll", EntryPoint="StretchBlt", CharSet=CharSet.Unicode)]
 		private static extern bool StretchBlt(IntPtr hdcDest, int nXOriginDest, int nYOriginDest, int nWidthDest, int nHeightDest, IntPtr hdcSrc, int nXOriginSrc, int nYOriginSrc, int nWidthSrc, int nHeightSrc, int dwRop);
 		
-		private const int SRCCOPY = 0x00CC0020;
+		internal const int SRCCOPY = 0x00CC0020;
 
 		private bool m_bDisposed = false;
 		private Graphics m_graphics;
