@@ -1,5 +1,3 @@
-Imports Decoder = RealTime.RealTime
-
 ' Reads a file of correction bytes and feeds it to DiffCorrection in chunks of 16 bytes.
 ' Usage: RealTimeExample.exe FILE TIPORTK   (0 = RTCM 2, 1 = RTCM 3, 2 = the format starting with byte 2)
 Module Program

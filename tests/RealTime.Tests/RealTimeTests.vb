@@ -1,5 +1,3 @@
-Imports Decoder = RealTime.RealTime
-
 ' RealTime keeps its state in Shared fields, so the tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
