@@ -46,7 +46,7 @@ namespace Microsoft.WindowsMobile.PocketOutlook
 		public ContactCollection Items { get; private set; }
 	}
 
-	public class OutlookSession : IDisposable
+	public class OutlookSession
 	{
 		public OutlookSession()
 		{
@@ -64,9 +64,5 @@ namespace Microsoft.WindowsMobile.PocketOutlook
 		}
 
 		public ContactFolder Contacts { get; private set; }
-
-		public void Dispose()
-		{
-		}
 	}
 }
