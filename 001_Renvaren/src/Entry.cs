@@ -20,7 +20,7 @@ namespace Renvaren
 			public bool Missed { get { return _Type == EntryType.Missed; } }
 			public bool Incoming { get { return (_Type & EntryType.Incoming) != 0; } }
 			public bool Outgoing { get { return (_Type & EntryType.Outgoing) != 0; } }
-			public CallDirection CallDirection { get { return CallDirection.Incoming; } }
+			public CallDirection CallDirection { get { return (_Flags & Wrapper.CallFlags.Outgoing) != 0 ? CallDirection.Outgoing : CallDirection.Incoming; } }
 			public bool Connected { get { return (_Flags & Wrapper.CallFlags.Connected) != 0; } }
 			public bool Ended { get { return (_Flags & Wrapper.CallFlags.Ended) != 0; } }
 			public bool Roaming { get { return (_Flags & Wrapper.CallFlags.Roam) != 0; } }

@@ -66,10 +66,10 @@ namespace Renvaren
 
 			public enum CallFlags
 			{
-				Outgoing = 0x00000000,
-				Connected = 0x00000001,
-				Ended = 0x00000002,
-				Roam = 0x00000003
+				Outgoing = 0x00000001,
+				Connected = 0x00000002,
+				Ended = 0x00000004,
+				Roam = 0x00000008
 			}
 
 			public enum CALLERIDTYPE

@@ -48,8 +48,8 @@ static class Program
 			foreach (Entry e in log.Entries)
 			{
 				var contact = e.FindOutlookContact();
-				Console.WriteLine("  {0:g} - {1:t} ({2}) {3}{4}{5}{6} {7} {8} [{9}] contact: {10}",
-					e.StartTime, e.EndTime, e.Duration, e.Type,
+				Console.WriteLine("  {0:g} - {1:t} ({2}) {3} {4}{5}{6}{7} {8} {9} [{10}] contact: {11}",
+					e.StartTime, e.EndTime, e.Duration, e.Type, e.CallDirection,
 					e.Connected ? " connected" : "", e.Ended ? " ended" : "", e.Roaming ? " roaming" : "",
 					e.Name, e.Number, e.Note, contact != null ? contact.FileAs : "none");
 			}

@@ -1,5 +1,5 @@
 /* Stand-in for the device's phone.dll: the call log from the device file's "call=" lines, and
- * PhoneMakeCall and PhoneAddSpeedDial, which are logged. */
+ * PhoneMakeCall, PhoneAddSpeedDial and PhoneShowCallLog, which are logged. */
 #define _GNU_SOURCE
 #include <stdlib.h>
 #include <string.h>
@@ -104,6 +104,12 @@ int PhoneGetCallLogEntry(CALLLOG *log, CALLLOGENTRY *entry)
 	if (log->position < 0 || log->position >= device_each("call", fill_entry, &wanted))
 		return S_FALSE;
 	log->position++;
+	return 0;
+}
+
+int PhoneShowCallLog(int filter)
+{
+	device_log("PhoneShowCallLog filter=%d", filter);
 	return 0;
 }
 
