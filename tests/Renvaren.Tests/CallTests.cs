@@ -8,6 +8,12 @@ namespace Renvaren.Tests
 {
 	public class CallTests
 	{
+		// Every test here reads the device file, so Device sets it up first, whatever runs alone.
+		public CallTests()
+		{
+			System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(Device).TypeHandle);
+		}
+
 		[Fact]
 		public void MakeCallReachesTheDevice()
 		{
@@ -72,6 +78,10 @@ namespace Renvaren.Tests
 		[Fact]
 		public void CallHistoryListsTheLogInOrder()
 		{
+			int shown = -1;
+			Assert.Equal(new[] { "PhoneShowCallLog filter=2" }, Device.Requests(() => shown = Wrapper.PhoneShowCallLog(2)));
+			Assert.Equal(0, shown);
+
 			using (Wrapper log = new Wrapper())
 			{
 				Assert.True(log.Open());
@@ -84,10 +94,14 @@ namespace Renvaren.Tests
 				Assert.Equal(Local("2026-12-01 10:05:30"), incoming.EndTime);
 				Assert.Equal(TimeSpan.FromSeconds(330), incoming.Duration);
 
+				// Flags: missed 8 (roaming), incoming 2 (connected), outgoing 15 (all four bits).
 				Assert.True(missed.Missed && !missed.Incoming && !missed.Outgoing);
-				Assert.False(missed.Connected || missed.Ended || missed.Roaming);
-				Assert.True(incoming.Incoming && !incoming.Missed && incoming.Connected && !incoming.Ended);
-				Assert.True(outgoing.Outgoing && !outgoing.Incoming && outgoing.Roaming);
+				Assert.True(missed.Roaming && !missed.Connected && !missed.Ended);
+				Assert.True(incoming.Incoming && !incoming.Missed && incoming.Connected && !incoming.Ended && !incoming.Roaming);
+				Assert.True(outgoing.Outgoing && !outgoing.Incoming && outgoing.Connected && outgoing.Ended && outgoing.Roaming);
+				Assert.Equal(CallDirection.Incoming, missed.CallDirection);
+				Assert.Equal(CallDirection.Incoming, incoming.CallDirection);
+				Assert.Equal(CallDirection.Outgoing, outgoing.CallDirection);
 
 				Assert.Equal(EntryType.Outgoing, outgoing.Type);
 				Assert.Equal("Bob Jones", incoming.Name);

@@ -29,9 +29,9 @@ namespace Renvaren.Tests
 				"radio=bluetooth|1|BTHUART|Bluetooth",
 				"manufacturer=Acme", "model=Rover 9", "revision=1.2.3",
 				"imei=356938035643809", "imsi=262011234567890", "number=+4930123456",
-				"call=2026-12-01 09:00:00|2026-12-01 09:00:00|missed|0|0|+4930111|||",
-				"call=2026-12-01 10:00:00|2026-12-01 10:05:30|incoming|1|2|+4930222|Bob Jones|w|about the offer",
-				"call=2026-12-02 18:30:00|2026-12-02 18:31:00|outgoing|3|2|+4930333|Carl|h|abroad",
+				"call=2026-12-01 09:00:00|2026-12-01 09:00:00|missed|8|0|+4930111|||",
+				"call=2026-12-01 10:00:00|2026-12-01 10:05:30|incoming|2|2|+4930222|Bob Jones|w|about the offer",
+				"call=2026-12-02 18:30:00|2026-12-02 18:31:00|outgoing|15|2|+4930333|Carl|h|abroad",
 				"contact=Anna Smith",
 				"contact=Bob Jones",
 			});
