@@ -1,6 +1,7 @@
 using System;
 using System.Drawing;
 using System.Runtime.InteropServices;
+using Renvaren.Drawing;
 
 namespace Renvaren.CoreDraw
 {
@@ -25,12 +26,7 @@ namespace Renvaren.CoreDraw
 				{
 					g.SetClip(area);
 					for (int i = 0; i < rects.Length; i++)
-					{
-						using (Brush b = new SolidBrush(colors[i]))
-						{
-							g.FillRectangle(b, rects[i]);
-						}
-					}
+						g.BlendRect(rects[i], colors[i]);
 				}
 				return;
 			}
