@@ -231,6 +231,15 @@ Public Class RealTime
                             DiffCorrection = False
                             Exit Function
                         End If
+                        ' A start byte in the last ten bytes is carried until its header words are whole.
+                        If RTCM_CtMes - PosInizio < 10 Then
+                            RTCM_CtMes = RTCM_CtMes - PosInizio
+                            RTCM_Cnt = RTCM_CtMes
+                            ReDim RTCM_bb(RTCM_CtMes - 1)
+                            Array.Copy(RTCM_Bytes, PosInizio, RTCM_bb, 0, RTCM_CtMes)
+                            DiffCorrection = True
+                            Exit Function
+                        End If
                     Catch ex As Exception
                         RTCM_Cnt = 0
                         DiffCorrection = False
@@ -376,6 +385,15 @@ Public Class RealTime
                         'Se non trovo l'211 exit and wait
                         If PosInizio = -1 Then
                             DiffCorrection = False
+                            Exit Function
+                        End If
+                        ' A start byte in the last five bytes is carried until its header is whole.
+                        If RTCM_CtMes - PosInizio < 6 Then
+                            RTCM_CtMes = RTCM_CtMes - PosInizio
+                            RTCM_Cnt = RTCM_CtMes
+                            ReDim RTCM_bb(RTCM_CtMes - 1)
+                            Array.Copy(RTCM_Bytes, PosInizio, RTCM_bb, 0, RTCM_CtMes)
+                            DiffCorrection = True
                             Exit Function
                         End If
                     Catch ex As Exception
@@ -565,11 +583,19 @@ Public Class RealTime
                             DiffCorrection = False
                             Exit Function
                         End If
+                        ' A start byte in the last five bytes is carried until its header is whole.
+                        If RTCM_CtMes - PosInizio < 6 Then
+                            RTCM_CtMes = RTCM_CtMes - PosInizio
+                            RTCM_Cnt = RTCM_CtMes
+                            ReDim RTCM_bb(RTCM_CtMes - 1)
+                            Array.Copy(RTCM_Bytes, PosInizio, RTCM_bb, 0, RTCM_CtMes)
+                            DiffCorrection = True
+                            Exit Function
+                        End If
                     Catch ex As Exception
                     End Try
                 End If
-                ' On any exception the call returns False, with RTCM_Cnt and RTCM_bb left as they
-                ' were.
+                ' On any exception the call returns False and clears the carry.
                 Try
                     Do
                         ' Byte 0 is the start byte and byte 3 is the payload length. The message
@@ -717,6 +743,7 @@ Public Class RealTime
 
                     Loop
                 Catch ex As Exception
+                    RTCM_Cnt = 0
                 End Try
         End Select
 

@@ -92,16 +92,17 @@ Public Class RealTimeTests
     End Sub
 
     <Theory>
-    <InlineData(0)>
-    <InlineData(1)>
-    Public Sub Rtcm2MessageSplitAcrossCallsDecodesOnTheSecond(Leading As Integer)
+    <InlineData(0, 20)>
+    <InlineData(1, 20)>
+    <InlineData(12, 5)>
+    Public Sub Rtcm2MessageSplitAcrossCallsDecodesOnTheSecond(Leading As Integer, Split As Integer)
         ResetDecoder()
         Dim stream As New List(Of Byte)(New Byte(Leading - 1) {})
         stream.AddRange(Rtcm2Type3(321, 123456789, 1, 2))
-        Dim first As Byte() = stream.Take(Leading + 20).ToArray()
+        Dim first As Byte() = stream.Take(Leading + Split).ToArray()
         Assert.True(Decoder.DiffCorrection(first, 0))
         Assert.False(Decoder.RTCM_StExist)
-        Assert.True(Decoder.DiffCorrection(stream.Skip(Leading + 20).ToArray(), 0))
+        Assert.True(Decoder.DiffCorrection(stream.Skip(Leading + Split).ToArray(), 0))
         Assert.True(Decoder.RTCM_StExist)
         Assert.Contains("Type    3", Decoder.RTCM_ListInfo.Cast(Of String))
         Assert.Equal("321", Decoder.RTCM_NomeSt)
@@ -121,11 +122,13 @@ Public Class RealTimeTests
     <Fact>
     Public Sub Rtcm3Type1005GivesStationAndSignedCoordinates()
         ResetDecoder()
-        Dim frame As Byte() = Rtcm3Frame1005(2003, -27000000000L, 123456789012L, -1L)
-        ' Split across two calls: the first call only waits for more bytes.
-        Assert.True(Decoder.DiffCorrection(frame.Take(10).ToArray(), 1))
+        Dim frame As Byte() = New Byte(5) {}.Concat(Rtcm3Frame1005(2003, -27000000000L, 123456789012L, -1L)).ToArray()
+        ' Split across three calls: the first ends on the start byte, the second inside the frame;
+        ' both only wait for more bytes.
+        Assert.True(Decoder.DiffCorrection(frame.Take(7).ToArray(), 1))
+        Assert.True(Decoder.DiffCorrection(frame.Skip(7).Take(9).ToArray(), 1))
         Assert.False(Decoder.RTCM_StExist)
-        Assert.True(Decoder.DiffCorrection(frame.Skip(10).ToArray(), 1))
+        Assert.True(Decoder.DiffCorrection(frame.Skip(16).ToArray(), 1))
         Assert.Equal({"Type    1005", "Station 2003"}, Decoder.RTCM_ListInfo.Cast(Of String).ToArray())
         Assert.Equal(-2700000.0, Decoder.RTCM_Gx, 4)
         Assert.Equal(12345678.9012, Decoder.RTCM_Gy, 4)
@@ -149,17 +152,20 @@ Public Class RealTimeTests
         For Each v As Long In {6378137000L, 1234L, 17179869183L}
             AddBits(bits, v, 34) : AddBits(bits, 0, 14)
         Next
-        Dim stream As New List(Of Byte)(Format2(1, Pack(bits)))
+        Dim stream As New List(Of Byte)(New Byte(5) {})
+        stream.AddRange(Format2(1, Pack(bits)))
         Dim name As New List(Of Byte)(New Byte(6) {})
         name.AddRange(Text.Encoding.ASCII.GetBytes("AB 1    "))
         name.Add(0)
         stream.AddRange(Format2(2, name))
-        Assert.True(Decoder.DiffCorrection(stream.Take(40).ToArray(), 2))
+        ' The first call ends just after the start byte.
+        Assert.True(Decoder.DiffCorrection(stream.Take(8).ToArray(), 2))
+        Assert.True(Decoder.DiffCorrection(stream.Skip(8).Take(38).ToArray(), 2))
         Assert.Equal({"Type    1"}, Decoder.RTCM_ListInfo.Cast(Of String).ToArray())
         Assert.Equal(6378137.0, Decoder.RTCM_Gx, 3)
         Assert.Equal(1.234, Decoder.RTCM_Gy, 3)
         Assert.Equal(17179869.183, Decoder.RTCM_Gz, 3)
-        Assert.True(Decoder.DiffCorrection(stream.Skip(40).ToArray(), 2))
+        Assert.True(Decoder.DiffCorrection(stream.Skip(46).ToArray(), 2))
         Assert.Equal({"Type    2", "Station AB1"}, Decoder.RTCM_ListInfo.Cast(Of String).ToArray())
     End Sub
 
