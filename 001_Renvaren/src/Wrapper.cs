@@ -230,7 +230,7 @@ namespace Renvaren
 					Entry[] entries = new Entry[count];
 					Entry entry;
 					int n = 0;
-					while ((entry = GetNextEntry()) != null)
+					while (n < count && (entry = GetNextEntry()) != null)
 					{
 						entries[n] = entry;
 						n++;

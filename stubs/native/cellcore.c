@@ -1,5 +1,5 @@
-/* Stand-in for the device's cellcore.dll: ConnMgrEstablishConnection (logged) and
- * lineGetGeneralInfo, which gives the device file's identity. */
+/* Stand-in for the device's cellcore.dll: ConnMgrEstablishConnection and ConnMgrReleaseConnection
+ * (logged), and lineGetGeneralInfo, which gives the device file's identity. */
 #include "device.h"
 
 /* As Phone.CONNMGR_CONNECTIONINFO lays it out. */
@@ -19,6 +19,12 @@ int ConnMgrEstablishConnection(CONNMGR_CONNECTIONINFO *info, void **connection)
 	device_log("ConnMgrEstablishConnection guid={%08X-%04X-%04X-%02X%02X-%02X%02X%02X%02X%02X%02X} flags=%d",
 		info->data1, info->data2, info->data3, d[0], d[1], d[2], d[3], d[4], d[5], d[6], d[7], info->dwFlags);
 	*connection = (void *)1;
+	return 0;
+}
+
+int ConnMgrReleaseConnection(void *connection, int cache)
+{
+	device_log("ConnMgrReleaseConnection cache=%d", cache);
 	return 0;
 }
 

@@ -48,7 +48,7 @@ namespace Renvaren.Tests
 		{
 			Assert.Equal(new[] { "ConnMgrEstablishConnection guid={436EF144-B4FB-4863-A041-8F905A62C572} flags=1" },
 				Device.Requests(() => PhoneDevice.CellularConnection = true));
-			Assert.Equal(new[] { "keybd_event vk=126 down", "keybd_event vk=126 up" },
+			Assert.Equal(new[] { "keybd_event vk=126 down", "keybd_event vk=126 up", "ConnMgrReleaseConnection cache=0" },
 				Device.Requests(() => PhoneDevice.CellularConnection = false));
 
 			Device.Set(Device.PhoneKey, "Status", (int)(PhoneStatus.RadioPresent | PhoneStatus.ActiveDataCall));

@@ -54,6 +54,15 @@ namespace Renvaren.Phone
 		[DllImport("cellcore.dll")]
 		private static extern int ConnMgrEstablishConnection(ref CONNMGR_CONNECTIONINFO ci, ref IntPtr handle);
 
+		[DllImport("cellcore.dll")]
+		private static extern int ConnMgrReleaseConnection(IntPtr handle, int lCache);
+
+		/// <summary>
+		/// The handle of the connection that CellularConnection last established; the next
+		/// assignment releases it.
+		/// </summary>
+		private static IntPtr _ConnectionHandle = IntPtr.Zero;
+
 		#region Dispose
 		/// <summary>
 		/// Passing null to each Unregister method drops every handler in its list, so every
@@ -150,6 +159,7 @@ namespace Renvaren.Phone
 			}
 			set
 			{
+				IntPtr h = IntPtr.Zero;
 				if (value == false)
 				{
 					// Ending the connection is done by simulating a key press with virtual key
@@ -167,11 +177,12 @@ namespace Renvaren.Phone
 					ci.dwPriority = 0x00008000;  //  CONNMGR_PRIORITY_USERINTERACTIVE
 					// Destination network identifier used to request the connection.
 					ci.guidDestNet = new Guid("{436EF144-B4FB-4863-A041-8F905A62C572}");
-					IntPtr h = IntPtr.Zero;
-					// The return code and the handle are ignored, so a failed attempt is silent
-					// and the connection handle is never released here.
+					// The return code is ignored, so a failed attempt is silent.
 					ConnMgrEstablishConnection(ref ci, ref h);
 				}
+				if (_ConnectionHandle != IntPtr.Zero)
+					ConnMgrReleaseConnection(_ConnectionHandle, 0);
+				_ConnectionHandle = h;
 			}
 		}
 
