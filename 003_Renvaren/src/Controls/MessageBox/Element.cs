@@ -505,9 +505,10 @@ namespace Renvaren.Controls.MessageBox
 
 					// The clip is set before the width is widened below, so an over-long single
 					// line is cut off at the text area instead of wrapping.
-					g.Clip = new Region(bounds);
+					using (Region rgnText = new Region(bounds))
+					using (StringFormat format = new StringFormat())
 					{
-						StringFormat format = new StringFormat();
+						g.Clip = rgnText;
 						if (!this.m_bMultiLine)
 						{
 							SizeF sz = g.MeasureString(this.Text, this.Font);

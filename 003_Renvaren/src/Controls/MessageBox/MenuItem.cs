@@ -551,8 +551,10 @@ namespace Renvaren.Controls.MessageBox
 						}
 						firstIndex += texts[i].Length;
 					}
+					f.Dispose();
 				}
 			}
+			format.Dispose();
 
 			if (MessageBoxEx.Settings.AutoDefaultButton)
 			{

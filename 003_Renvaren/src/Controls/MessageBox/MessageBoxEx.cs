@@ -271,6 +271,8 @@ namespace Renvaren.Controls.MessageBox
 				foreach (MenuItem item in m_items)
 					item.Invalidated -= OnItemInvalidated;
 				m_font.Dispose();
+				if (m_title != null)
+					m_title.Font.Dispose();
 			}
 			base.Dispose(disposing);
 		}
