@@ -122,13 +122,13 @@ Public Class RealTimeTests
     <Fact>
     Public Sub Rtcm3Type1005GivesStationAndSignedCoordinates()
         ResetDecoder()
-        Dim frame As Byte() = New Byte(5) {}.Concat(Rtcm3Frame1005(2003, -27000000000L, 123456789012L, -1L)).ToArray()
+        Dim stream As Byte() = New Byte(5) {}.Concat(Rtcm3Frame1005(2003, -27000000000L, 123456789012L, -1L)).ToArray()
         ' Split across three calls: the first ends on the start byte, the second inside the frame;
         ' both only wait for more bytes.
-        Assert.True(Decoder.DiffCorrection(frame.Take(7).ToArray(), 1))
-        Assert.True(Decoder.DiffCorrection(frame.Skip(7).Take(9).ToArray(), 1))
+        Assert.True(Decoder.DiffCorrection(stream.Take(7).ToArray(), 1))
+        Assert.True(Decoder.DiffCorrection(stream.Skip(7).Take(9).ToArray(), 1))
         Assert.False(Decoder.RTCM_StExist)
-        Assert.True(Decoder.DiffCorrection(frame.Skip(16).ToArray(), 1))
+        Assert.True(Decoder.DiffCorrection(stream.Skip(16).ToArray(), 1))
         Assert.Equal({"Type    1005", "Station 2003"}, Decoder.RTCM_ListInfo.Cast(Of String).ToArray())
         Assert.Equal(-2700000.0, Decoder.RTCM_Gx, 4)
         Assert.Equal(12345678.9012, Decoder.RTCM_Gy, 4)
