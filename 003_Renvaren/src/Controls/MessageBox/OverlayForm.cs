@@ -1,5 +1,3 @@
-// frmOverlay - class OverlayForm
-
 using System;
 using System.Windows.Forms;
 using System.Drawing;
@@ -30,7 +28,6 @@ namespace Renvaren.Controls.MessageBox
 		/// <summary>
 		///  Constructor.
 		/// </summary>
-		/// <method>2.20</method>
 		public OverlayForm()
 		{
 
@@ -73,7 +70,6 @@ namespace Renvaren.Controls.MessageBox
 		///  If you override this function, you should also override
 		///  the Render function.
 		/// </remarks>
-		/// <method>2.76</method>
 		protected virtual Rectangle CalcClientRect()
 		{
 			return ClientRectangle;
@@ -82,7 +78,6 @@ namespace Renvaren.Controls.MessageBox
 		/// <summary>
 		///  If true the overay is drawn outside the result of <see cref="CalcClientRect"/>.
 		/// </summary>
-		/// <method>2.76</method>
 		protected bool ClipClientRect
 		{
 			get { return m_clipClientRect; }
@@ -96,7 +91,6 @@ namespace Renvaren.Controls.MessageBox
 		///  If you override this function, you should also override
 		///  the CalcClientRect function.
 		/// </remarks>
-		/// <method>2.20</method>
 		protected virtual void Render(System.Drawing.Graphics g, System.Drawing.Point offset)
 		{
 		}
@@ -162,7 +156,6 @@ namespace Renvaren.Controls.MessageBox
 		///  in derived form.
 		/// </remarks>
 		/// <param name="e"></param>
-		/// <method>2.20</method>
 		protected override void OnPaint(PaintEventArgs e)
 		{
 			// Each local holds the bitmap returned by the other getter. The snapshot is drawn onto
@@ -233,7 +226,6 @@ namespace Renvaren.Controls.MessageBox
 		/// <summary>
 		///  Does not allow the platform to draw the form background.
 		/// </summary>
-		/// <method>2.20</method>
 		protected override void OnPaintBackground(PaintEventArgs e)
 		{
 		}
@@ -242,7 +234,6 @@ namespace Renvaren.Controls.MessageBox
 		///  OnLoad event handler.
 		/// </summary>
 		/// <param name="e">Event arguments.</param>
-		/// <method>2.20</method>
 		protected override void OnLoad(EventArgs e)
 		{
 			// The state is read before the base call. That way one event runs only one step, even
@@ -262,7 +253,6 @@ namespace Renvaren.Controls.MessageBox
 		///  OnActivated event handler.
 		/// </summary>
 		/// <param name="e">Event arguments.</param>
-		/// <method>2.20</method>
 		protected override void OnActivated(EventArgs e)
 		{
 			int initState = m_initState;
@@ -338,7 +328,6 @@ namespace Renvaren.Controls.MessageBox
 		///  OnDeactivate event handler.
 		/// </summary>
 		/// <param name="e">Event arguments.</param>
-		/// <method>2.20</method>
 		protected override void OnDeactivate(EventArgs e)
 		{
 			if (Platform.IsPocketPC)
@@ -367,7 +356,6 @@ namespace Renvaren.Controls.MessageBox
 		/// <summary>
 		///  Gets or sets an indicator whether the form is on top of all the windows.
 		/// </summary>
-		/// <method>2.20</method>
 		public bool TopMost
 		{
 			// Reads WS_EX_TOPMOST from the window's extended style rather than the value stored by
@@ -391,7 +379,6 @@ namespace Renvaren.Controls.MessageBox
 		///  If the center window is larger then the task bar then this
 		///  property returns <see cref="Rectangle.Empty"/>.
 		/// </remarks>
-		/// <method>2.20</method>
 		private Rectangle TaskBarRect
 		{
 			get { return m_taskBarRect; }

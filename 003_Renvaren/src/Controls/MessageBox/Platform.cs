@@ -1,5 +1,3 @@
-// platform - class Platform
-
 using System;
 using System.Runtime.InteropServices;
 using System.Text;
