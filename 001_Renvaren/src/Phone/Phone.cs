@@ -83,13 +83,13 @@ namespace Renvaren.Phone
 		#endregion
 
 		/// <summary>
-		/// The base class watches this value to track the phone radio; only bit 16 of the status
-		/// word is compared, so changes in other status bits raise no radio-state change.
+		/// The base class watches this value to track the phone radio; only the RadioOff bit of the
+		/// status word is compared, so changes in other status bits raise no radio-state change.
 		/// </summary>
 		internal override RegistryState GetDeviceRegState()
 		{
 			RegistryState s = new RegistryState(PhoneRegKeyPath, PhoneStatusRegValue);
-			s.BitMask = 16;
+			s.BitMask = (int)PhoneStatus.RadioOff;
 			return s;
 		}
 

@@ -48,12 +48,11 @@ namespace Renvaren.Drawing
 		}
 
 		/// <summary>
-		/// Fills a rectangle whose corners, given as <see cref="RoundedCornerStyles"/> flags, are
-		/// rounded.
+		/// Fills a rectangle whose corners named by <paramref name="corners"/> are rounded.
 		/// </summary>
-		public static void FillRoundedRectangle(this Graphics g, Brush brush, Rectangle rc, int radius, int corners)
+		public static void FillRoundedRectangle(this Graphics g, Brush brush, Rectangle rc, int radius, RoundedCornerStyles corners)
 		{
-			using (Region rgn = RoundedRegion(rc.X, rc.Y, rc.Width, rc.Height, radius, (RoundedCornerStyles)corners))
+			using (Region rgn = RoundedRegion(rc.X, rc.Y, rc.Width, rc.Height, radius, corners))
 			{
 				g.FillRegion(brush, rgn);
 			}

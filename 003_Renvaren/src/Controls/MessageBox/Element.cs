@@ -473,7 +473,7 @@ namespace Renvaren.Controls.MessageBox
 					Rectangle rcOutlineClip = bounds;
 					// The whole title is first filled with ForeColor. The background is then drawn
 					// m_scale pixels inside, leaving that colour as an outline.
-					g.FillRoundedRectangle(b, rcOutlineClip, (int)(m_scale * 5), 3);
+					g.FillRoundedRectangle(b, rcOutlineClip, (int)(m_scale * 5), RoundedCornerStyles.TopLeft | RoundedCornerStyles.TopRight);
 					rcOutlineClip.Inflate((int)-m_scale, (int)-m_scale);
 
 					if (this.BackColorGradient != null && this.BackColorGradient.CanDraw)
@@ -491,7 +491,7 @@ namespace Renvaren.Controls.MessageBox
 					{
 						using (Brush bb = new SolidBrush(this.BackColor))
 						{
-							g.FillRoundedRectangle(bb, rcOutlineClip, (int)(m_scale * 5), 3);
+							g.FillRoundedRectangle(bb, rcOutlineClip, (int)(m_scale * 5), RoundedCornerStyles.TopLeft | RoundedCornerStyles.TopRight);
 						}
 					}
 

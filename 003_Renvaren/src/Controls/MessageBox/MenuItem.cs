@@ -373,15 +373,15 @@ namespace Renvaren.Controls.MessageBox
 					// first untitled row, and the last row.
 					if (n == last && n == 0 && !e.HasTitle)
 					{
-						e.Graphics.FillRoundedRectangle(b, e.Bounds, (int)(scale * 5), 15);
+						e.Graphics.FillRoundedRectangle(b, e.Bounds, (int)(scale * 5), RoundedCornerStyles.TopLeft | RoundedCornerStyles.TopRight | RoundedCornerStyles.BottomLeft | RoundedCornerStyles.BottomRight);
 					}
 					else if (n == 0 && !e.HasTitle)
 					{
-						e.Graphics.FillRoundedRectangle(b, e.Bounds, (int)(scale * 5), 3);
+						e.Graphics.FillRoundedRectangle(b, e.Bounds, (int)(scale * 5), RoundedCornerStyles.TopLeft | RoundedCornerStyles.TopRight);
 					}
 					else if (n == last)
 					{
-						e.Graphics.FillRoundedRectangle(b, e.Bounds, (int)(scale * 5), 12);
+						e.Graphics.FillRoundedRectangle(b, e.Bounds, (int)(scale * 5), RoundedCornerStyles.BottomLeft | RoundedCornerStyles.BottomRight);
 					}
 					else
 					{
