@@ -142,18 +142,15 @@ Public Class RealTime
     ''' returns False.
     ''' </summary>
     Public Shared Function DiffCorrection(StringaRTCM() As Byte, TipoRTK As Integer) As Boolean
-        Dim k As Integer
         Dim PosInizio As Integer
         Dim PosInizioPrec As Integer
         Dim j As Integer
         Dim i As Integer
         Dim nPosBytes As Integer
         Dim ProgBit As Integer
-        Dim ok As Boolean
         Dim Addr As Integer
         Dim ParitySum As Integer
         Dim ParityCheck30 As Integer
-        Dim ParitySumPrec As Integer
         Dim SumPrec As Long
         Dim Sum2Prec As Long
         Dim Sum3Prec As Long

@@ -541,7 +541,7 @@ namespace Renvaren.Phone
 			{
 				// ComparisonValue is stored as an object, so it is cast back to int to compare by
 				// value rather than by reference.
-				if (_SignalStrength.ComparisonType != comparisonType || (int)_SignalStrength.ComparisonValue != (int)comparisonValue)
+				if (_SignalStrength.ComparisonType != comparisonType || (int)_SignalStrength.ComparisonValue != comparisonValue)
 					throw new NotSupportedException("Another signal strength changed handler with different comparison type or value was already defined.");
 			}
 
@@ -622,9 +622,9 @@ namespace Renvaren.Phone
 			}
 			else
 			{
-				// Casting both sides to string makes this a string value comparison, not an object
-				// reference comparison.
-				if (_OperatorName.ComparisonType != comparisonType || (string)_OperatorName.ComparisonValue != (string)comparisonValue)
+				// Casting the stored value to string makes this a string value comparison, not an
+				// object reference comparison.
+				if (_OperatorName.ComparisonType != comparisonType || (string)_OperatorName.ComparisonValue != comparisonValue)
 					throw new NotSupportedException("Another operator name changed handler with different comparison type or value was already defined.");
 			}
 
@@ -709,7 +709,7 @@ namespace Renvaren.Phone
 			}
 			else
 			{
-				if (_ActiveCallCount.ComparisonType != comparisonType || (int)_ActiveCallCount.ComparisonValue != (int)comparisonValue)
+				if (_ActiveCallCount.ComparisonType != comparisonType || (int)_ActiveCallCount.ComparisonValue != comparisonValue)
 					throw new NotSupportedException("Another ActiveCallCount changed handler with different comparison type or value was already defined.");
 			}
 
@@ -794,7 +794,7 @@ namespace Renvaren.Phone
 			}
 			else
 			{
-				if (_MissedCallCount.ComparisonType != comparisonType || (int)_MissedCallCount.ComparisonValue != (int)comparisonValue)
+				if (_MissedCallCount.ComparisonType != comparisonType || (int)_MissedCallCount.ComparisonValue != comparisonValue)
 					throw new NotSupportedException("Another signal strength changed handler with different comparison type or value was already defined.");
 			}
 

@@ -128,10 +128,7 @@ namespace Renvaren.Phone
 			{
 				int hr = GetWirelessDevices(out p, 0);
 				if (hr != (int)WM.ERROR_SUCCESS)
-				{
-					_Initialized = false;
-					return (bool)_Initialized;
-				}
+					return false;
 
 				IntPtr ptr = p;
 				RDD rdd;

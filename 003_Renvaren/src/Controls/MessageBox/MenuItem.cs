@@ -335,7 +335,7 @@ namespace Renvaren.Controls.MessageBox
 			int last = e.ItemsCount - 1;
 			// At 192 DPI the scale is 2, so the gradient corner radius is 4 pixels and the solid
 			// one 10.
-			float scale = (float)e.Graphics.DpiX / 96f;
+			float scale = e.Graphics.DpiX / 96f;
 
 			GradientColor bg = e.Selected ? backGradientSelected : backGradient;
 			if (bg != null && bg.CanDraw)
@@ -589,9 +589,8 @@ namespace Renvaren.Controls.MessageBox
 		/// <param name="e">A <see cref="MenuItemRenderArgs"/> that hold event data.</param>
 		protected virtual void OnRenderDisabled(MenuItemRenderArgs e)
 		{
-			Rectangle bounds = e.Bounds;
 			// Blends one colour over the whole row, including its text and image.
-			e.Graphics.BlendRect(bounds, Color.FromArgb(-0x7f000001));
+			e.Graphics.BlendRect(e.Bounds, Color.FromArgb(-0x7f000001));
 		}
 
 		internal event EventHandler Invalidated

@@ -213,7 +213,7 @@ namespace Renvaren.Controls.MessageBox
 				else
 				{
 					e.Graphics.DrawImage(
-						(Image)backgroundBitmap.Image,
+						backgroundBitmap.Image,
 						r.X,
 						r.Y,
 						new Rectangle(0, 0, r.Width, r.Height),
