@@ -70,7 +70,7 @@ Public Class RealTime
     ''' needs at least 4 data words (96 bits). With fewer, the exception is swallowed and
     ''' RTCM_Gx/Gy/Gz and RTCM_StExist stay unchanged.
     ''' </summary>
-    Public Shared Sub AnalisiDataRTCM2(Dstart As Integer, TYpeM As Integer)
+    Public Shared Sub AnalisiDataRTCM2(Dstart As Integer, TypeM As Integer)
         Dim Bytes() As Integer
         Dim nPosBytes As Integer
         Dim i As Integer
@@ -79,7 +79,7 @@ Public Class RealTime
         Dim xx, yy, zz As Integer
         Dim Start As Integer
 
-        If TYpeM = 3 Then
+        If TypeM = 3 Then
             Try
                 Bytes = Nothing
                 nPosBytes = -1
@@ -113,7 +113,7 @@ Public Class RealTime
                 RTCM_Gx = xx * 0.01
                 RTCM_Gy = yy * 0.01
                 RTCM_Gz = zz * 0.01
-                RTCM_ListInfo.Add("Type    " + TYpeM.ToString)
+                RTCM_ListInfo.Add("Type    " + TypeM.ToString)
                 RTCM_ListInfo.Add("Station " + RTCM_NomeSt)
                 RTCM_StExist = True
             Catch ex As Exception

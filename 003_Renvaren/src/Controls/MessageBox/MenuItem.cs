@@ -19,7 +19,7 @@ namespace Renvaren.Controls.MessageBox
 		private const int MARGIN = 4;
 
 		private string m_text = string.Empty;
-		private EventHandler OnInvalidated;
+		private EventHandler m_invalidated;
 
 		private object m_tag;
 		private Bitmap m_image;
@@ -601,13 +601,13 @@ namespace Renvaren.Controls.MessageBox
 			[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
 			add
 			{
-				OnInvalidated = (EventHandler)System.Delegate.Combine(OnInvalidated, value);
+				m_invalidated = (EventHandler)System.Delegate.Combine(m_invalidated, value);
 			}
 			[System.Diagnostics.DebuggerStepThrough()]
 			[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
 			remove
 			{
-				OnInvalidated = (EventHandler)System.Delegate.Remove(OnInvalidated, value);
+				m_invalidated = (EventHandler)System.Delegate.Remove(m_invalidated, value);
 			}
 		}
 
@@ -617,9 +617,9 @@ namespace Renvaren.Controls.MessageBox
 		public void Invalidate()
 		{
 			// Nothing happens when no handler is attached.
-			if (this.OnInvalidated != null)
+			if (this.m_invalidated != null)
 			{
-				this.OnInvalidated(this, EventArgs.Empty);
+				this.m_invalidated(this, EventArgs.Empty);
 			}
 		}
 

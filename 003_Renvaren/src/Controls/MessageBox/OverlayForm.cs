@@ -158,21 +158,21 @@ namespace Renvaren.Controls.MessageBox
 		/// <param name="e"></param>
 		protected override void OnPaint(PaintEventArgs e)
 		{
-			// Each local holds the bitmap returned by the other getter. The snapshot is drawn onto
-			// the bitmap the locals call backgroundBitmap, and the result is shown from that one.
-			CoreDraw.OffScreenBitmap backgroundBitmap = GetOffScreenBitmap();
-			CoreDraw.OffScreenBitmap offScreenBitmap  = GetBackgroundBitmap();
+			// The snapshot in the background bitmap is drawn onto the off-screen bitmap, and the
+			// result is shown from that one.
+			CoreDraw.OffScreenBitmap offScreenBitmap = GetOffScreenBitmap();
+			CoreDraw.OffScreenBitmap backgroundBitmap = GetBackgroundBitmap();
 
 			Rectangle r = this.Bounds;
 			Rectangle clientRect = CalcClientRect();
 
-			using (CoreDraw.OffScreenGraphics gr = CoreDraw.OffScreenGraphics.FromVirtualImage(backgroundBitmap))
+			using (CoreDraw.OffScreenGraphics gr = CoreDraw.OffScreenGraphics.FromVirtualImage(offScreenBitmap))
 			{
 				// The overlay is skipped only when clipping is on and the area being repainted
 				// lies wholly inside the client rectangle.
 				if (!ClipClientRect || !clientRect.Contains(e.ClipRectangle))
 				{
-					CoreDraw.OffScreenGraphics.DrawImage(gr.Graphics, offScreenBitmap, this.Bounds, m_backgroundBounds);
+					CoreDraw.OffScreenGraphics.DrawImage(gr.Graphics, backgroundBitmap, this.Bounds, m_backgroundBounds);
 
 					// border
 					int b = 2;	// border width
@@ -199,7 +199,7 @@ namespace Renvaren.Controls.MessageBox
 					c[7] = Color.FromArgb(0x50000000);
 					c[8] = Color.FromArgb(0x50000000);
 
-					CoreDraw.ExtendDraw.BlendRects(backgroundBitmap, this.Bounds, l.ToArray(), c);
+					CoreDraw.ExtendDraw.BlendRects(offScreenBitmap, this.Bounds, l.ToArray(), c);
 				}
 
 				// Derived content is drawn after the overlay, so it sits on top of the dimming.
@@ -213,7 +213,7 @@ namespace Renvaren.Controls.MessageBox
 				else
 				{
 					e.Graphics.DrawImage(
-						backgroundBitmap.Image,
+						offScreenBitmap.Image,
 						r.X,
 						r.Y,
 						new Rectangle(0, 0, r.Width, r.Height),
@@ -388,12 +388,12 @@ namespace Renvaren.Controls.MessageBox
 		{
 			Rectangle clientRectangle = CalcClientRect();
 
-			CoreDraw.OffScreenBitmap g = GetBackgroundBitmap();
+			CoreDraw.OffScreenBitmap backgroundBitmap = GetBackgroundBitmap();
 
 			// The bounds are relative to the window, and OnPaint uses them as the source area of
 			// the snapshot.
 			m_backgroundBounds = new Rectangle(0, 0, this.Width, this.Height);
-			CoreDraw.ExtendDraw.CopyScreen(g, this.Bounds);
+			CoreDraw.ExtendDraw.CopyScreen(backgroundBitmap, this.Bounds);
 		}
 
 	}
