@@ -590,7 +590,7 @@ namespace Renvaren.Controls.MessageBox
 		protected virtual void OnRenderDisabled(MenuItemRenderArgs e)
 		{
 			// Blends one colour over the whole row, including its text and image.
-			e.Graphics.BlendRect(e.Bounds, Color.FromArgb(-0x7f000001));
+			e.Graphics.BlendRect(e.Bounds, Color.FromArgb(unchecked((int)0x80FFFFFF)));
 		}
 
 		internal event EventHandler Invalidated

@@ -356,7 +356,7 @@ namespace Renvaren.Controls.MessageBox
 		/// <summary>
 		///  Gets or sets an indicator whether the form is on top of all the windows.
 		/// </summary>
-		public bool TopMost
+		public new bool TopMost
 		{
 			// Reads WS_EX_TOPMOST from the window's extended style rather than the value stored by
 			// Form.
